@@ -117,9 +117,9 @@ Public Class frmMain
         Dim sequenceNode As XmlNode
         Dim linescanDefinitionNode As XmlNode
         For Each sequenceNode In scanNode.SelectNodes("./Sequence")
-            If (sequenceNode.Attributes.Item("type") Is Nothing) Then
+            If (sequenceNode.Attributes("type") Is Nothing) Then
                 Continue For
-            ElseIf (sequenceNode.Attributes.Item("type").Value <> "Linescan") Then
+            ElseIf (sequenceNode.Attributes("type").Value <> "Linescan") Then
                 Continue For
             End If
             linescanDefinitionNode = sequenceNode.SelectSingleNode("./PVLinescanDefinition")
@@ -156,8 +156,8 @@ Public Class frmMain
                 ' Returns False with nothing set when there is no source to derive from.
                 Return False
             End If
-            Dim path As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf("\") + 1)
-            filename = m_sLineScanXML.Substring(m_sLineScanXML.LastIndexOf("\") + 1)
+            Dim path As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
+            filename = m_sLineScanXML.Substring(m_sLineScanXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             If (filename.Contains("Linescan")) Then
                 filename = filename.Replace("Linescan", "TSeries")
             ElseIf (filename.Contains("LineScan")) Then
@@ -166,12 +166,12 @@ Public Class frmMain
                 filename = filename.Substring(0, filename.LastIndexOf(".")) + "-TSeries.xml"
             End If
             filename = path + filename
-        ElseIf (Not filename.Contains("\")) Then
+        ElseIf (Not filename.Contains(IO.Path.DirectorySeparatorChar)) Then
             If (m_sLineScanXML Is Nothing OrElse _
                     m_sLineScanXML.Length = 0) Then
                 Return False
             End If
-            Dim path As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf("\") + 1)
+            Dim path As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             filename = path + filename
         End If
         m_sTSeriesXML = filename
@@ -210,10 +210,10 @@ Public Class frmMain
             Return
         End If
 
-        Dim lineScanPath As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf("\") + 1)
+        Dim lineScanPath As String = m_sLineScanXML.Substring(0, m_sLineScanXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
 
-        Dim tseriesPath As String = m_sTSeriesXML.Substring(0, m_sTSeriesXML.LastIndexOf("\") + 1)
-        Dim tseriesFilename As String = m_sTSeriesXML.Substring(m_sTSeriesXML.LastIndexOf("\") + 1)
+        Dim tseriesPath As String = m_sTSeriesXML.Substring(0, m_sTSeriesXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
+        Dim tseriesFilename As String = m_sTSeriesXML.Substring(m_sTSeriesXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
         tseriesFilename = tseriesFilename.Substring(0, tseriesFilename.LastIndexOf("."))
 
         ' Counts only the sequences actually written, so skipped non-freehand sequences leave no
@@ -264,9 +264,9 @@ Public Class frmMain
         ' PVLinescanDefinition that has at least one Freehand point.
         For Each sequenceNode In scanNode.SelectNodes("./Sequence")
 
-            If (sequenceNode.Attributes.Item("type") Is Nothing) Then
+            If (sequenceNode.Attributes("type") Is Nothing) Then
                 Continue For
-            ElseIf (sequenceNode.Attributes.Item("type").Value <> "Linescan") Then
+            ElseIf (sequenceNode.Attributes("type").Value <> "Linescan") Then
                 Continue For
             End If
 

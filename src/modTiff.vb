@@ -624,10 +624,10 @@ Module modTiff
 
         Try
 
-            ' The folder is the part of filename before the last backslash. A name without one
-            ' makes Substring throw, which lands in the Catch below, so nothing is written.
-            If Not Directory.Exists(filename.Substring(0, filename.LastIndexOf("\"))) Then
-                Directory.CreateDirectory(filename.Substring(0, filename.LastIndexOf("\")))
+            ' The folder is the part of filename before the last folder separator. A name without
+            ' one makes Substring throw, which lands in the Catch below, so nothing is written.
+            If Not Directory.Exists(filename.Substring(0, filename.LastIndexOf(IO.Path.DirectorySeparatorChar))) Then
+                Directory.CreateDirectory(filename.Substring(0, filename.LastIndexOf(IO.Path.DirectorySeparatorChar)))
             End If
 
             ' CreateNew throws if the file exists; the Catch then returns without writing and
