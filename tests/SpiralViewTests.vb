@@ -23,12 +23,12 @@ Public Class SpiralViewTests
     ''' waits on a person, and counts the windows it closed.
     ''' </summary>
     Private Shared Function Unattended(ByVal action As Action) As Integer
-        Dim closed As Integer = 0
+        Dim closed As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each openForm As Form In Application.OpenForms.Cast(Of Form).ToList()
                                        openForm.Close()
-                                       closed = closed + 1
+                                       closed.Add(openForm)
                                    Next openForm
                                End Sub
         timer.Start()
@@ -37,7 +37,7 @@ Public Class SpiralViewTests
         Finally
             timer.Dispose()
         End Try
-        Return closed
+        Return closed.Count
     End Function
 
     Private Shared Function ReadPixels(ByVal filename As String) As Integer()
