@@ -163,7 +163,7 @@ Public Class frmMain
             ElseIf (filename.Contains("LineScan")) Then
                 filename = filename.Replace("LineScan", "TSeries")
             Else
-                filename = filename.Substring(0, filename.LastIndexOf(".")) + "-TSeries.xml"
+                filename = IO.Path.GetFileNameWithoutExtension(filename) + "-TSeries.xml"
             End If
             filename = path + filename
         ElseIf (Not filename.Contains(IO.Path.DirectorySeparatorChar)) Then
@@ -214,7 +214,7 @@ Public Class frmMain
 
         Dim tseriesPath As String = m_sTSeriesXML.Substring(0, m_sTSeriesXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
         Dim tseriesFilename As String = m_sTSeriesXML.Substring(m_sTSeriesXML.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
-        tseriesFilename = tseriesFilename.Substring(0, tseriesFilename.LastIndexOf("."))
+        tseriesFilename = IO.Path.GetFileNameWithoutExtension(tseriesFilename)
 
         ' Counts only the sequences actually written, so skipped non-freehand sequences leave no
         ' gap in the numbering.
@@ -318,8 +318,8 @@ Public Class frmMain
             ' Width and height include both end pixels. For example, x values from 10 to 50 give
             ' 50 - 10 + 1 = 41 columns. The product must stay within the 4,194,304 cells of the
             ' shared buffers.
-            Dim width As Integer = minX - maxX + 1
-            Dim height As Integer = minY - maxY + 1
+            Dim width As Integer = CInt(minX - maxX) + 1
+            Dim height As Integer = CInt(minY - maxY) + 1
 
             writer.WriteStartElement("Sequence")
             For Each attribute In sequenceNode.Attributes

@@ -624,17 +624,18 @@ Module modTiff
 
         Try
 
-            ' The folder is the part of filename before the last folder separator. A name without
-            ' one makes Substring throw, which lands in the Catch below, so nothing is written.
-            If Not Directory.Exists(filename.Substring(0, filename.LastIndexOf(IO.Path.DirectorySeparatorChar))) Then
+            ' The folder is the part of filename before the last folder separator; a name without
+            ' one is written to the current folder.
+            If filename.Contains(IO.Path.DirectorySeparatorChar) AndAlso _
+                    Not Directory.Exists(filename.Substring(0, filename.LastIndexOf(IO.Path.DirectorySeparatorChar))) Then
                 Directory.CreateDirectory(filename.Substring(0, filename.LastIndexOf(IO.Path.DirectorySeparatorChar)))
             End If
 
-            ' CreateNew throws if the file exists; the Catch then returns without writing and
-            ' without telling the caller, so an existing file is never overwritten.
-            DataStream = New BinaryWriter(New FileStream(filename, FileMode.CreateNew)) 'assumes file not there
+            ' An existing file is overwritten, as the T-series XML is; a failure to open goes to
+            ' the caller.
+            DataStream = New BinaryWriter(New FileStream(filename, FileMode.Create))
         Catch
-            Exit Sub
+            Throw
         End Try
 
         ' Writes initial 8 bytes telling where to put IFD data
@@ -797,9 +798,9 @@ Module modTiff
             SendBytesToByteArray(bytes, New Byte() {0, 0, 0, 0, 0, 0, 0, 0}, Current_Index, 8)
             Current_Index = Current_Index + 8
             'whether offset data is valid
+            UIC1TagSet.AbsoluteZValid.data = Current_Index
             SendBytesToByteArray(bytes, New Byte() {1, 0, 0, 0}, Current_Index, 4)
             Current_Index = Current_Index + 4
-            UIC1TagSet.AbsoluteZValid.data = Current_Index
             UIC1TagSet.CreateTime.data = Current_Index
             SendBytesToByteArray(bytes, New Byte() {0, 0, 0, 0, 0, 0, 0, 0}, Current_Index, 8)
             Current_Index = Current_Index + 8

@@ -7,7 +7,7 @@ Public Class SpiralViewTests
     Private ReadOnly m_prairieView As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Prairie View.exe")
 
     Public Sub New()
-        ' A fresh copy of the data set for every test, since WriteTiff never overwrites a file.
+        ' A fresh copy of the data set for every test, so no test sees another's output.
         Directory.CreateDirectory(m_folder)
         For Each dataFile As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
             File.Copy(dataFile, Path.Combine(m_folder, Path.GetFileName(dataFile)))
@@ -95,15 +95,25 @@ Public Class SpiralViewTests
 
     <Fact>
     Public Sub CommandLineWithOneArgumentConvertsToDerivedDestination()
-        ' The one message says that Prairie View is not at its default path.
-        Assert.Equal(1, Unattended(Sub() modMain.Main({m_lineScanXML})))
+        ' A name without a folder, run from the data set's folder, where an empty TIFF is left
+        ' from an earlier run.
+        File.WriteAllText(Path.Combine(m_folder, "TSeries-001_Cycle000_CurrentSettings_Ch1_000001.tif"), "")
+        Dim startFolder As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = m_folder
+        Try
+            ' The one message says that Prairie View is not at its default path.
+            Assert.Equal(1, Unattended(Sub() modMain.Main({"Linescan-001.xml"})))
+        Finally
+            Environment.CurrentDirectory = startFolder
+        End Try
 
         Dim document As New XmlDocument
         document.Load(Path.Combine(m_folder, "TSeries-001.xml"))
         Dim tiffs As XmlNodeList = document.SelectNodes("//File/@filename")
         Assert.Equal(6, tiffs.Count)
+        ' Every frame fills the same 18 of its 6 x 4 cells, since no source pixel is 0.
         For Each tiff As XmlNode In tiffs
-            Assert.True(File.Exists(Path.Combine(m_folder, tiff.Value)), tiff.Value)
+            Assert.Equal(18, ReadPixels(Path.Combine(m_folder, tiff.Value)).Count(Function(pixel) pixel > 0))
         Next tiff
     End Sub
 
