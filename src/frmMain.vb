@@ -293,24 +293,24 @@ Public Class frmMain
             ReDim m_xValues(normalPoints - 1)
             ReDim m_yValues(normalPoints - 1)
 
-            ' maxX starts at 2048 and keeps the smallest x, while minX starts at -1 and keeps the
-            ' largest, so despite their names maxX and maxY are the lower corner of the bounding
-            ' box. Coordinates are assumed to fall between 0 and 2048.
-            Dim maxX As Single = 1024 * 2
-            Dim minX As Single = -1
-            Dim maxY As Single = 1024 * 2
-            Dim minY As Single = -1
+            ' minX starts at 2048 and keeps the smallest x, while maxX starts at -1 and keeps the
+            ' largest, so minX and minY are the lower corner of the bounding box. Coordinates are
+            ' assumed to fall between 0 and 2048.
+            Dim minX As Single = 1024 * 2
+            Dim maxX As Single = -1
+            Dim minY As Single = 1024 * 2
+            Dim maxY As Single = -1
 
             Dim index As Integer = 0
             Dim pointNode As XmlNode
             For Each pointNode In freehandLinescans
                 m_xValues(index) = CSng(pointNode.Attributes("x").Value)
-                maxX = Math.Min(maxX, m_xValues(index))
-                minX = Math.Max(minX, m_xValues(index))
+                minX = Math.Min(minX, m_xValues(index))
+                maxX = Math.Max(maxX, m_xValues(index))
 
                 m_yValues(index) = CSng(pointNode.Attributes("y").Value)
-                maxY = Math.Min(maxY, m_yValues(index))
-                minY = Math.Max(minY, m_yValues(index))
+                minY = Math.Min(minY, m_yValues(index))
+                maxY = Math.Max(maxY, m_yValues(index))
 
                 index = index + 1
             Next pointNode
@@ -318,8 +318,8 @@ Public Class frmMain
             ' Width and height include both end pixels. For example, x values from 10 to 50 give
             ' 50 - 10 + 1 = 41 columns. The product must stay within the 4,194,304 cells of the
             ' shared buffers.
-            Dim width As Integer = CInt(minX - maxX) + 1
-            Dim height As Integer = CInt(minY - maxY) + 1
+            Dim width As Integer = CInt(maxX - minX) + 1
+            Dim height As Integer = CInt(maxY - minY) + 1
 
             writer.WriteStartElement("Sequence")
             For Each attribute In sequenceNode.Attributes
@@ -466,9 +466,9 @@ Public Class frmMain
                                 ' the box corner, so the scan line must have no more pixels than
                                 ' there are points. CInt rounds to the nearest integer, and points
                                 ' that round to the same cell keep the last value written.
-                                m_destinationImage(CInt(m_yValues(index) - maxY) * _
+                                m_destinationImage(CInt(m_yValues(index) - minY) * _
                                             width + _
-                                        CInt(m_xValues(index) - maxX)) = _
+                                        CInt(m_xValues(index) - minX)) = _
                                     m_sourceImage(channelIndex)((frameNum * sourceWidth) + index)
                             Next index
 
