@@ -364,9 +364,9 @@ Public Class frmMain
 
                 Dim channelName(3) As String
                 Dim channelPreampID(3) As String
-                Dim channelWavelength(3) As String
-                Dim dataStorageFormat(3) As String
-                Dim compression(3) As String
+                Dim channelSoftware(3) As String
+                Dim channelDescription(3) As String
+                Dim channelCreation(3) As String
 
                 For Each fileNode In frameNode.SelectNodes("./File")
                     Dim channelIndex As Integer
@@ -389,9 +389,9 @@ Public Class frmMain
                     ' of a frame are assumed to share one size.
                     ReadTiff(sourceName, m_sourceImage(channelIndex), _
                         sourceWidth, sourceHeight, _
-                        dataStorageFormat(channelIndex), _
-                        channelWavelength(channelIndex), _
-                        compression(channelIndex))
+                        channelDescription(channelIndex), _
+                        channelSoftware(channelIndex), _
+                        channelCreation(channelIndex))
                 Next fileNode
 
                 stateShardNode = frameNode.SelectSingleNode("./PVStateShard")
@@ -563,8 +563,8 @@ Public Class frmMain
                             Next j
 
                             WriteTiff(tseriesPath + filename, _
-                                channelWavelength(channelIndex), compression(channelIndex), _
-                                                              dataStorageFormat(channelIndex), _
+                                channelSoftware(channelIndex), channelCreation(channelIndex), _
+                                                              channelDescription(channelIndex), _
                                                               m_processedImage, width, height)
                         End If
                     Next channelIndex
