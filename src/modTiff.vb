@@ -221,7 +221,7 @@ Module modTiff
                 ' 8 is where the pixel data begins.
                 .data = 8 'Assume no Description
             End With
-            With .RowsPerSample
+            With .RowsPerStrip
                 .IDcode = &H116
                 .type = 4
                 .count = 1
@@ -614,7 +614,7 @@ Module modTiff
         TiffTagSet.ImageLength.data = linesPerFrame
 
         ' Holds linesPerFrame until the strip loop, which counts down the remaining rows from it.
-        TiffTagSet.RowsPerSample.data = linesPerFrame
+        TiffTagSet.RowsPerStrip.data = linesPerFrame
 
         ' Right for a single strip; with several strips this field is replaced by the offset of
         ' the counts table.
@@ -693,7 +693,7 @@ Module modTiff
 
                 .StripByteCounts.count = strips
 
-                rows = .RowsPerSample.data
+                rows = .RowsPerStrip.data
 
                 For strip = 0 To .StripOffsets.count - 1
 
@@ -743,10 +743,10 @@ Module modTiff
             End If
 
 
-            ' RowsPerSample is set to 8 only after the strip loop, because the loop takes its
+            ' RowsPerStrip is set to 8 only after the strip loop, because the loop takes its
             ' starting row count from this field, which still holds linesPerFrame. The IFD then
             ' records 8 rows per strip, matching the strip tables.
-            .RowsPerSample.data = 8
+            .RowsPerStrip.data = 8
 
             'Reserves 32 bytes for software output
 
@@ -871,7 +871,7 @@ Module modTiff
             SendTiffTagToByteArray(bytes, .StripOffsets, Current_Index)
             Current_Index = Current_Index + 12
 
-            SendTiffTagToByteArray(bytes, .RowsPerSample, Current_Index)
+            SendTiffTagToByteArray(bytes, .RowsPerStrip, Current_Index)
             Current_Index = Current_Index + 12
 
             SendTiffTagToByteArray(bytes, .StripByteCounts, Current_Index)
@@ -940,7 +940,7 @@ Module modTiff
         Public PhotometricInterpretation As TiffTag
         Public ImageDescription As TiffTag
         Public StripOffsets As TiffTag
-        Public RowsPerSample As TiffTag
+        Public RowsPerStrip As TiffTag
         Public StripByteCounts As TiffTag
         Public XResolution As TiffTag
         Public YResolution As TiffTag
