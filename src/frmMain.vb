@@ -285,13 +285,13 @@ Public Class frmMain
                 Continue For
             End If
 
-            Dim normalPoints As Integer
-            normalPoints = freehandLinescans.Count
+            Dim pointCount As Integer
+            pointCount = freehandLinescans.Count
 
 
             'Find bounding box
-            ReDim m_xValues(normalPoints - 1)
-            ReDim m_yValues(normalPoints - 1)
+            ReDim m_xValues(pointCount - 1)
+            ReDim m_yValues(pointCount - 1)
 
             ' minX starts at 2048 and keeps the smallest x, while maxX starts at -1 and keeps the
             ' largest, so minX and minY are the lower corner of the bounding box. Coordinates are
@@ -337,10 +337,10 @@ Public Class frmMain
                 writer.WriteEndAttribute()
             Next attribute
 
-            Dim timeOffset As Double
+            Dim scanlinePeriod As Double
             Dim frameRelativeTime As Double
             Dim frameAbsoluteTime As Double
-            Dim analogValue As String
+            Dim frameLabel As String
             Dim frameNode, fileNode, stateShardNode, keyNode As XmlNode
             Dim frameIndex As Integer = 0
             For Each frameNode In sequenceNode.SelectNodes("./Frame")
@@ -354,7 +354,7 @@ Public Class frmMain
                     frameRelativeTime = CDbl(Val(frameNode.Attributes("relativeTime").Value))
                     frameAbsoluteTime = CDbl(Val(frameNode.Attributes("absoluteTime").Value))
                 End If
-                analogValue = frameNode.Attributes("label").Value
+                frameLabel = frameNode.Attributes("label").Value
 
                 Dim channelPresent(3) As Boolean
                 channelPresent(0) = False
@@ -397,9 +397,9 @@ Public Class frmMain
                 stateShardNode = frameNode.SelectSingleNode("./PVStateShard")
                 For Each keyNode In stateShardNode.SelectNodes("./Key")
                     If keyNode.Attributes("key").Value = "scanlinePeriod" Then
-                        ' If a frame has no scanlinePeriod key, timeOffset keeps the value from
+                        ' If a frame has no scanlinePeriod key, the period keeps the value from
                         ' the previous frame, or 0 for the first.
-                        timeOffset = Val(keyNode.Attributes("value").Value)
+                        scanlinePeriod = Val(keyNode.Attributes("value").Value)
                         Exit For
                     End If
                 Next keyNode
@@ -415,16 +415,16 @@ Public Class frmMain
                     ' Times are the first source frame's times plus frameIndex × scanlinePeriod.
                     ' For example, a base of 0 and a period of 0.002 give frame index 2 the time
                     ' 0.004.
-                    writer.WriteString((frameRelativeTime + CDbl(frameIndex * timeOffset)).ToString)
+                    writer.WriteString((frameRelativeTime + CDbl(frameIndex * scanlinePeriod)).ToString)
                     writer.WriteEndAttribute()
                     writer.WriteStartAttribute(Nothing, "absoluteTime", Nothing)
-                    writer.WriteString((frameAbsoluteTime + CDbl(frameIndex * timeOffset)).ToString)
+                    writer.WriteString((frameAbsoluteTime + CDbl(frameIndex * scanlinePeriod)).ToString)
                     writer.WriteEndAttribute()
                     writer.WriteStartAttribute(Nothing, "index", Nothing)
                     writer.WriteString((frameIndex + 1).ToString)
                     writer.WriteEndAttribute()
                     writer.WriteStartAttribute(Nothing, "label", Nothing)
-                    writer.WriteString(analogValue)
+                    writer.WriteString(frameLabel)
                     writer.WriteEndAttribute()
 
                     For channelIndex As Integer = 0 To 3
@@ -442,7 +442,7 @@ Public Class frmMain
                             ' For example, T-series name "Cell1", cycle 0, label "A", channel 2
                             ' and frame index 4 give "Cell1_Cycle000_A_Ch2_000005.tif".
                             Dim filename As String = tseriesFilename + "_" + "Cycle" + Format(cycle, "000") + _
-                                "_" + analogValue + "_" + "Ch" + (channelIndex + 1).ToString + _
+                                "_" + frameLabel + "_" + "Ch" + (channelIndex + 1).ToString + _
                                 "_" + Format(frameIndex + 1, "000000") + ".tif"
                             writer.WriteStartAttribute(Nothing, "filename", Nothing)
                             writer.WriteString(filename)
@@ -592,7 +592,7 @@ Public Class frmMain
                             Case "linesPerFrame"
                                 writer.WriteString(height.ToString)
                             Case "framePeriod"
-                                writer.WriteString(timeOffset.ToString)
+                                writer.WriteString(scanlinePeriod.ToString)
                             Case Else
                                 writer.WriteString(keyNode.Attributes("value").Value)
                         End Select
