@@ -351,8 +351,8 @@ Public Class frmMain
                 ' line count, not by their own timestamps.
                 If frameIndex = 0 Then
                     'Only once
-                    frameRelativeTime = CDbl(Val(frameNode.Attributes("relativeTime").Value))
-                    frameAbsoluteTime = CDbl(Val(frameNode.Attributes("absoluteTime").Value))
+                    frameRelativeTime = Val(frameNode.Attributes("relativeTime").Value)
+                    frameAbsoluteTime = Val(frameNode.Attributes("absoluteTime").Value)
                 End If
                 frameLabel = frameNode.Attributes("label").Value
 
@@ -415,10 +415,10 @@ Public Class frmMain
                     ' Times are the first source frame's times plus frameIndex × scanlinePeriod.
                     ' For example, a base of 0 and a period of 0.002 give frame index 2 the time
                     ' 0.004.
-                    writer.WriteString((frameRelativeTime + CDbl(frameIndex * scanlinePeriod)).ToString)
+                    writer.WriteString((frameRelativeTime + frameIndex * scanlinePeriod).ToString)
                     writer.WriteEndAttribute()
                     writer.WriteStartAttribute(Nothing, "absoluteTime", Nothing)
-                    writer.WriteString((frameAbsoluteTime + CDbl(frameIndex * scanlinePeriod)).ToString)
+                    writer.WriteString((frameAbsoluteTime + frameIndex * scanlinePeriod).ToString)
                     writer.WriteEndAttribute()
                     writer.WriteStartAttribute(Nothing, "index", Nothing)
                     writer.WriteString((frameIndex + 1).ToString)
