@@ -769,7 +769,7 @@ Module modTiff
             SendStringToByteArray(bytes, description, Current_Index, 32)
             Current_Index = Current_Index + 32
             .ImageDescription.count = 32
-            'Place hber resolution data here
+            'Place resolution data here
 
             .XResolution.data = Current_Index
             ' A rational is two 4-byte little-endian numbers, numerator then denominator.
